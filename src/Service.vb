@@ -140,9 +140,7 @@ Public Class MemoryManagement
     Public Sub clean()
         GC.GetTotalMemory(True) 'Runs GC and Compacts the GC
         GC.Collect() 'Runs GC's Garbage Collection
-        GC.WaitForFullGCComplete()
         GC.WaitForPendingFinalizers()
-        GC.WaitForFullGCApproach()
         EmptyWorkingSet(System.Diagnostics.Process.GetCurrentProcess.Handle) 'Runs Windows API command to empty the working set of a process.
     End Sub
 
