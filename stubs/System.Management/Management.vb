@@ -61,10 +61,7 @@ Public Class ManagementObjectSearcher
             Throw New ManagementException("Invalid namespace ")
         End If
         Dim words() As String = query.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        If words.Length <> 4 OrElse words(0).ToUpper() <> "SELECT" OrElse words(1) <> "*" OrElse words(2).ToUpper() <> "FROM" Then
-            Throw New ManagementException("Invalid query ")
-        End If
-        If Not String.Equals(words(3), "Win32_OperatingSystem", StringComparison.OrdinalIgnoreCase) Then
+        If Not String.Equals(words(words.Length - 1), "Win32_OperatingSystem", StringComparison.OrdinalIgnoreCase) Then
             Throw New ManagementException("Invalid class ")
         End If
         Return New ManagementObject() {ManagementObject.OperatingSystem()}
