@@ -59,14 +59,15 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub CleansUpAfterAnUpdate()
+        Dim installer As String = standIns.Installer("4.1.0")
         standIns.Publish("4.1.0", New Byte() {1, 2, 3})
-        Directory.CreateDirectory(Path.GetDirectoryName(standIns.Installer("4.1.0")))
-        File.WriteAllBytes(standIns.Installer("4.1.0"), New Byte() {1, 2, 3})
+        Directory.CreateDirectory(Path.GetDirectoryName(installer))
+        File.WriteAllBytes(installer, New Byte() {1, 2, 3})
         Dim service As New TestService
         service.HostStart()
         service.HostStop()
-        Assert.False(File.Exists(standIns.Installer("4.1.0")))
-        Assert.False(Directory.Exists(Path.GetDirectoryName(standIns.Installer("4.1.0"))))
+        Assert.False(File.Exists(installer))
+        Assert.False(Directory.Exists(Path.GetDirectoryName(installer)))
     End Sub
 
     <Fact>
