@@ -13,6 +13,9 @@ Public Class TestService
     End Sub
 
     Public Sub HostStop()
+        ' OnStop aborts the pipe thread: give it time to close the last connection and wait for the
+        ' next, or the aborted pipe stays open and the next start in this process can't create it.
+        Threading.Thread.Sleep(200)
         OnStop()
     End Sub
 

@@ -28,6 +28,7 @@ Public Module Menu
                 If first = "Welcome" Then lines.Add(client.ReadString())
                 client.WriteString(command)
                 lines.Add(client.ReadString())
+                pipe.ReadByte() ' returns when the server has closed this connection
                 Return lines
             End Using
         Loop
