@@ -221,10 +221,16 @@ Public Class StreamString
 
         len = ioStream.ReadByte * 256
         len = len + ioStream.ReadByte()
+        If len < 0 Then Throw New EndOfStreamException()
         Dim inBuffer As System.Array
         Dim tmpArray1() As Byte
         inBuffer = Array.CreateInstance(GetType(Byte), len)
-        ioStream.Read(inBuffer, 0, len)
+        Dim count As Integer = 0
+        While count < len
+            Dim read As Integer = ioStream.Read(inBuffer, count, len - count)
+            If read = 0 Then Throw New EndOfStreamException()
+            count = count + read
+        End While
         tmpArray1 = inBuffer
 
         Return streamEncoding.GetString(tmpArray1)

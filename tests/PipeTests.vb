@@ -49,6 +49,22 @@ Public Class PipeTests
     End Sub
 
     <Fact>
+    Public Sub KeepsServingAfterAClientLeavesBeforeItsCommand()
+        Dim greeting As String = Nothing
+        Do While greeting Is Nothing ' under Mono a connection can reach the listener being closed: connect again
+            Using pipe As New Pipes.NamedPipeClientStream(".", "PelvaNex-OSInfo", Pipes.PipeDirection.InOut)
+                pipe.Connect(10000)
+                Try
+                    greeting = New StreamString(pipe).ReadString()
+                Catch ex As IOException
+                End Try
+            End Using
+        Loop
+        Assert.Equal("PelvaNex-OSInfo", greeting)
+        Assert.Equal("Invalid Command", Menu.Ask("Welcome", "NoSuchCommand").Last)
+    End Sub
+
+    <Fact>
     Public Sub AnswersThePublishedVersionUpperCased()
         running.Publish("2.5.0b", New Byte() {})
         Assert.Equal("2.5.0B", Menu.Ask("Welcome", "QuerySoftwareUpdate").Last)
