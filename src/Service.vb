@@ -186,8 +186,13 @@ Public Class NamedPipes
                     Dim ver As String = INFO.CheckSoftwareVersions
                     appPath = appPath & "\" & "GALRAREL-" & ver & "-Setup-Full.exe"
                     If File.Exists(appPath) Then File.Delete(appPath)
-                    File.WriteAllBytes(appPath, INFO.DownloadNewerVersion())
-                    server.WriteString("""" & appPath & """|/SILENT /CLOSEAPPLICATIONS /NORESTARTAPPLICATIONS")
+                    Dim installer As Byte() = INFO.DownloadNewerVersion()
+                    If installer Is Nothing Then
+                        server.WriteString("error")
+                    Else
+                        File.WriteAllBytes(appPath, installer)
+                        server.WriteString("""" & appPath & """|/SILENT /CLOSEAPPLICATIONS /NORESTARTAPPLICATIONS")
+                    End If
                 ElseIf tmpStr = "BetaCheck" Then
                 Else
                     server.WriteString("Invalid Command")

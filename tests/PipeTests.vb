@@ -76,6 +76,7 @@ Public Class PipeTests
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & StandIns.FreePort())
         Try
             Assert.Equal("error", Menu.Ask("Welcome", "QuerySoftwareUpdate").Last)
+            Assert.Equal("error", Menu.Ask("Welcome", "DownloadNewerVersion").Last)
         Finally
             WebRequest.DefaultWebProxy = proxy
         End Try
