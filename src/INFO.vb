@@ -109,6 +109,8 @@ Err:
             End Using
 
             strResult = strResult.ToUpper()
+            ' The version names the installer's file: one with a path separator is no version.
+            If strResult.IndexOfAny(New Char() {"/"c, "\"c}) <> -1 Then strResult = "error"
         Catch
             ' Something went wrong with the request (ie. no Network connection)
             strResult = "error"

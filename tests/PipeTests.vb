@@ -64,10 +64,12 @@ Public Class PipeTests
         Assert.Equal("Invalid Command", Menu.Ask("Welcome", "NoSuchCommand").Last)
     End Sub
 
-    <Fact>
-    Public Sub AnswersThePublishedVersionUpperCased()
-        running.Publish("2.5.0b", New Byte() {})
-        Assert.Equal("2.5.0B", Menu.Ask("Welcome", "QuerySoftwareUpdate").Last)
+    <Theory>
+    <InlineData("2.5.0b", "2.5.0B")>
+    <InlineData("3.2/beta", "error")> ' names no file in the installer's folder
+    Public Sub AnswersThePublishedVersionUpperCased(ByVal published As String, ByVal answer As String)
+        running.Publish(published, Nothing)
+        Assert.Equal(answer, Menu.Ask("Welcome", "QuerySoftwareUpdate").Last)
     End Sub
 
     <Fact>

@@ -54,7 +54,7 @@ Public Class StandIns
 
     Public Sub Publish(ByVal version As String, ByVal installer() As Byte)
         File.WriteAllText(Path.Combine(published, "SFRT.txt"), version)
-        File.WriteAllBytes(Path.Combine(published, "SFRT-" & version & ".exe"), installer)
+        If installer IsNot Nothing Then File.WriteAllBytes(Path.Combine(published, "SFRT-" & version & ".exe"), installer)
     End Sub
 
     Public Function Installer(ByVal version As String) As String
