@@ -161,7 +161,7 @@ Public Class NamedPipes
                 StreamForPipes = New System.IO.Pipes.NamedPipeServerStream("PelvaNex-OSInfo", System.IO.Pipes.PipeDirection.InOut)  '1 Thread Bug Fix
                 StreamForPipes.WaitForConnection()  '1 Thread Bug Fix
             Catch eP As Exception
-                StreamForPipes.Close()
+                If StreamForPipes IsNot Nothing Then StreamForPipes.Close()
                 Continue While
             End Try
 
