@@ -249,9 +249,9 @@ Public Class StreamString
         End If
         ioStream.WriteByte(CType(len \ 256, Byte))
         ioStream.WriteByte(CType(len And 255, Byte))
-        ioStream.Write(outBuffer, 0, outBuffer.Length)
+        ioStream.Write(outBuffer, 0, len)
         ioStream.Flush()
 
-        Return outBuffer.Length + 2
+        Return len + 2
     End Function
 End Class
