@@ -129,12 +129,13 @@ Err:
     End Function
 
     Public Shared Function DownloadBinaryData(ByVal URL As String) As Byte()
+        Dim res As System.Net.HttpWebResponse = Nothing
         Try
             ' Create a HttpWebRequest to the given URL
             Dim req As System.Net.HttpWebRequest = CType(System.Net.HttpWebRequest.Create(URL), System.Net.HttpWebRequest)
 
             ' Get a response
-            Dim res As System.Net.HttpWebResponse = CType(req.GetResponse(), System.Net.HttpWebResponse)
+            res = CType(req.GetResponse(), System.Net.HttpWebResponse)
 
             ' Create a Stream to the response
             Dim s As Stream = res.GetResponseStream()
@@ -169,6 +170,8 @@ Err:
         Catch
             ' Something went wrong...
             Return Nothing
+        Finally
+            If res IsNot Nothing Then res.Close()
         End Try
     End Function
 
