@@ -3,8 +3,8 @@ Imports Microsoft.Win32
 Imports System.IO
 
 Public Class INFO
-    Public Shared date1 As DateTime
-    Public Shared date2 As DateTime
+    Public Shared lastBootUpTime As DateTime
+    Public Shared localDateTime As DateTime
     Public Shared Function readOSINfo() As String
         Dim strOut As String
         strOut = String.Empty
@@ -26,14 +26,14 @@ Public Class INFO
                 strOut = strOut + " = " + String.Format("Registered User;{0}", objMO("RegisteredUser"))
                 strOut = strOut + " = " + String.Format("Version;{0}", objMO("Version"))
                 strOut = strOut + " = " + String.Format("Windows Directory;{0}", objMO("WindowsDirectory"))
-                date1 = ParseCIM(objMO("LastBootUpTime"))
-                date2 = ParseCIM(objMO("LocalDateTime"))
+                lastBootUpTime = ParseCIM(objMO("LastBootUpTime"))
+                localDateTime = ParseCIM(objMO("LocalDateTime"))
 
-                strOut = strOut + " = " + String.Format("Last Boot Up Time;{0}", date1.ToString)
+                strOut = strOut + " = " + String.Format("Last Boot Up Time;{0}", lastBootUpTime.ToString)
 
-                strOut = strOut + " = " + String.Format("Local Date Time;{0}", date2.ToString)
+                strOut = strOut + " = " + String.Format("Local Date Time;{0}", localDateTime.ToString)
 
-                strOut = strOut + " = " + String.Format("Time Since Last Boot (day:hour:minute);{0}", get_time_taken(date2, date1))
+                strOut = strOut + " = " + String.Format("Time Since Last Boot (day:hour:minute);{0}", get_time_taken(localDateTime, lastBootUpTime))
             Next
         Catch ex As ManagementException
             strOut = "An error occurred while querying for WMI data; " + ex.Message + Chr(13) + Chr(10)
@@ -87,11 +87,11 @@ Err:
 
         Return dateValue
     End Function
-    Private Shared Function get_time_taken(ByVal date1 As DateTime, ByVal date2 As DateTime) As String
+    Private Shared Function get_time_taken(ByVal endTime As DateTime, ByVal startTime As DateTime) As String
         Dim dateString As String
         dateString = String.Empty
-        Dim TimeSpan4 As TimeSpan = date1 - date2
-        dateString = TimeSpan4.Days & ":" & TimeSpan4.Hours & ":" & TimeSpan4.Minutes
+        Dim timeTaken As TimeSpan = endTime - startTime
+        dateString = timeTaken.Days & ":" & timeTaken.Hours & ":" & timeTaken.Minutes
         Return (dateString)
     End Function
     Public Shared Function CheckSoftwareVersions() As String

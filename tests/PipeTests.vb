@@ -42,10 +42,10 @@ Public Class PipeTests
         Dim bootSeconds As Long = Long.Parse(File.ReadAllLines("/proc/stat").First(Function(l) l.StartsWith("btime ")).Substring(6))
         Dim boot As DateTime = DateTimeOffset.FromUnixTimeSeconds(bootSeconds).ToLocalTime().DateTime
         Dim osInfo As String = Menu.Ask("Welcome", "QueryOSInfo").Last
-        Dim sinceBoot As TimeSpan = INFO.date2 - boot
+        Dim sinceBoot As TimeSpan = INFO.localDateTime - boot
         Assert.Contains(" = Last Boot Up Time;" & boot.ToString() & " = ", osInfo)
         Assert.Contains(" = Time Since Last Boot (day:hour:minute);" & sinceBoot.Days & ":" & sinceBoot.Hours & ":" & sinceBoot.Minutes, osInfo)
-        Assert.InRange(INFO.date2, DateTime.Now.AddMinutes(-1), DateTime.Now)
+        Assert.InRange(INFO.localDateTime, DateTime.Now.AddMinutes(-1), DateTime.Now)
     End Sub
 
     <Fact>
