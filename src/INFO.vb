@@ -123,11 +123,6 @@ Err:
         Return myBinaryFileReturn
     End Function
 
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
-    End Function
-
     Public Shared Function DownloadBinaryData(ByVal URL As String) As Byte()
         Dim res As System.Net.HttpWebResponse = Nothing
         Try
