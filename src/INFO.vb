@@ -88,11 +88,8 @@ Err:
         Return dateValue
     End Function
     Private Shared Function get_time_taken(ByVal endTime As DateTime, ByVal startTime As DateTime) As String
-        Dim dateString As String
-        dateString = String.Empty
         Dim timeTaken As TimeSpan = endTime - startTime
-        dateString = timeTaken.Days & ":" & timeTaken.Hours & ":" & timeTaken.Minutes
-        Return (dateString)
+        Return timeTaken.Days & ":" & timeTaken.Hours & ":" & timeTaken.Minutes
     End Function
     Public Shared Function CheckSoftwareVersions() As String
         Dim strResult As String = ""
@@ -119,8 +116,7 @@ Err:
     End Function
     Public Shared Function DownloadNewerVersion() As Byte()
         Dim url As String = "http://download.pelrador.example/download.php?file=SFRT"
-        Dim myBinaryFileReturn As Byte() = DownloadBinaryData(url)
-        Return myBinaryFileReturn
+        Return DownloadBinaryData(url)
     End Function
 
     Public Shared Function DownloadBinaryData(ByVal URL As String) As Byte()

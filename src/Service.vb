@@ -228,7 +228,6 @@ Public Class StreamString
         len = len + ioStream.ReadByte()
         If len < 0 Then Throw New EndOfStreamException()
         Dim inBuffer As System.Array
-        Dim tmpArray1() As Byte
         inBuffer = Array.CreateInstance(GetType(Byte), len)
         Dim count As Integer = 0
         While count < len
@@ -236,16 +235,15 @@ Public Class StreamString
             If read = 0 Then Throw New EndOfStreamException()
             count = count + read
         End While
-        tmpArray1 = inBuffer
 
-        Return streamEncoding.GetString(tmpArray1)
+        Return streamEncoding.GetString(inBuffer)
     End Function
 
     Public Function WriteString(ByVal outString As String) As Integer
         Dim outBuffer() As Byte = streamEncoding.GetBytes(outString)
         Dim len As Integer = outBuffer.Length
         If len > UInt16.MaxValue Then
-            len = CType(UInt16.MaxValue, Integer)
+            len = UInt16.MaxValue
         End If
         ioStream.WriteByte(CType(len \ 256, Byte))
         ioStream.WriteByte(CType(len And 255, Byte))
