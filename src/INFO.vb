@@ -36,7 +36,7 @@ Public Class INFO
                 strOut = strOut + " = " + String.Format("Time Since Last Boot (day:hour:minute);{0}", get_time_taken(localDateTime, lastBootUpTime))
             Next
         Catch ex As ManagementException
-            strOut = "An error occurred while querying for WMI data; " + ex.Message + Chr(13) + Chr(10)
+            strOut = "An error occurred while querying for WMI data; " + ex.Message + vbCrLf
         End Try
         Return strOut
     End Function
