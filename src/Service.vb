@@ -60,12 +60,12 @@ Public Class Service
 
 
         '' My Code Here
-        Dim pID As Process = Process.GetCurrentProcess 
+        Dim currentProcess As Process = Process.GetCurrentProcess 
         'Set Processor Affinity to select cores
-        pID.ProcessorAffinity = (2 ^ 0)
-        Dim impToolDLL As FileInfo = New FileInfo(pID.MainModule.FileName)
+        currentProcess.ProcessorAffinity = (2 ^ 0)
+        Dim mainModule As FileInfo = New FileInfo(currentProcess.MainModule.FileName)
         'Get Directory in String Format
-        pathToMenu = impToolDLL.Directory.FullName
+        pathToMenu = mainModule.Directory.FullName
         pathToMenu = pathToMenu & "\Reboot-To Menu.exe"
         If My.Computer.Registry.GetValue(regKey, "Reboot-To", False) = True AndAlso System.IO.File.Exists(pathToMenu) Then
             loadThread(pathToMenu)
